@@ -15,14 +15,18 @@ Public Class LoaderForm
                 Try
                     ' A missing key gives Nothing, and GetValue on it throws. The Catch leaves the
                     ' folder empty so the next lookup runs.
-                    strWorkFolder = OpenLocalMachineReg("SOFTWARE\OBSAZA\OmniStore\YoStore").GetValue("PATH", "")
+                    Using Key = OpenLocalMachineReg("SOFTWARE\OBSAZA\OmniStore\YoStore")
+                        strWorkFolder = Key.GetValue("PATH", "")
+                    End Using
                 Catch ex As Exception
 
                 End Try
 
                 Try
                     If strWorkFolder = "" Then
-                        strWorkFolder = OpenLocalMachineReg("SOFTWARE\Wow6432Node\OBSAZA\OmniStore\YoStore").GetValue("PATH", "")
+                        Using Key = OpenLocalMachineReg("SOFTWARE\Wow6432Node\OBSAZA\OmniStore\YoStore")
+                            strWorkFolder = Key.GetValue("PATH", "")
+                        End Using
                     End If
                 Catch ex As Exception
 
@@ -91,7 +95,9 @@ Public Class LoaderForm
                 Try
                     ' The "ProgramFilesDir (x86)" value exists only on 64-bit Windows. Any failure
                     ' reads as not 64-bit.
-                    strProgramFilesX86 = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion", False).GetValue("ProgramFilesDir (x86)", "")
+                    Using Key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion", False)
+                        strProgramFilesX86 = Key.GetValue("ProgramFilesDir (x86)", "")
+                    End Using
                 Catch ex As Exception
 
                 End Try
@@ -99,7 +105,9 @@ Public Class LoaderForm
                 If strProgramFilesX86 = "" Then
 
                     Try
-                        strProgramFilesX86 = Registry.LocalMachine.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion", False).GetValue("ProgramFilesDir (x86)", "")
+                        Using Key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion", False)
+                            strProgramFilesX86 = Key.GetValue("ProgramFilesDir (x86)", "")
+                        End Using
                     Catch ex As Exception
 
                     End Try
