@@ -253,10 +253,9 @@ Public Class LoaderForm
             .Arguments = ""
             .UseShellExecute = True
             .Verb = "open"
-            Dim m As Process = Nothing
             ' A failed start is ignored, and the launcher exits either way.
             Try
-                m = Process.Start(P)
+                Process.Start(P)
             Catch ex As Exception
             End Try
         End With
