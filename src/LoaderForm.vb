@@ -59,8 +59,8 @@ Public Class LoaderForm
         End Set
     End Property
 
-    Private GetRealProductCurrentUserRegPath_tstr As String = Trim("SOFTWARE\OBSAZA\OmniStore\").ToLower(CultureInfo.InvariantCulture)
-    Private GetRealProductCurrentUserRegPath_tstr_Yostore As String = GetRealProductCurrentUserRegPath_tstr + "yostore"
+    Private OmniStoreRegPath As String = Trim("SOFTWARE\OBSAZA\OmniStore\").ToLower(CultureInfo.InvariantCulture)
+    Private YoStoreRegPath As String = OmniStoreRegPath + "yostore"
 
     Public Function GetRealProductCurrentUserRegPath(ByVal RegPath As String) As String
 
@@ -69,15 +69,15 @@ Public Class LoaderForm
 
         RegPath = RegPath.ToLower(CultureInfo.InvariantCulture)
 
-        If RegPath.IndexOf(GetRealProductCurrentUserRegPath_tstr + "yostore") < 0 Then
-            If RegPath.IndexOf(GetRealProductCurrentUserRegPath_tstr_Yostore) >= 0 Then
-                GetRealProductCurrentUserRegPath = (RegPath.Replace(GetRealProductCurrentUserRegPath_tstr_Yostore, GetRealProductCurrentUserRegPath_tstr + "yostore"))
+        If RegPath.IndexOf(OmniStoreRegPath + "yostore") < 0 Then
+            If RegPath.IndexOf(YoStoreRegPath) >= 0 Then
+                GetRealProductCurrentUserRegPath = (RegPath.Replace(YoStoreRegPath, OmniStoreRegPath + "yostore"))
             Else
                 ' Only paths without the YoStore segment get here. The OmniStore key gains a
                 ' YoStore child and the result stays lowercase, e.g.
                 ' "SOFTWARE\OBSAZA\OmniStore\Cfg" becomes
                 ' "software\obsaza\omnistore\yostore\cfg".
-                GetRealProductCurrentUserRegPath = (RegPath.Replace(GetRealProductCurrentUserRegPath_tstr.Substring(0, GetRealProductCurrentUserRegPath_tstr.Length - 1), GetRealProductCurrentUserRegPath_tstr + "yostore"))
+                GetRealProductCurrentUserRegPath = (RegPath.Replace(OmniStoreRegPath.Substring(0, OmniStoreRegPath.Length - 1), OmniStoreRegPath + "yostore"))
             End If
         End If
 
