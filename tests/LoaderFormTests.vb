@@ -1,6 +1,5 @@
-' One test for each job of ../shared/JOBS.md. Jobs 1 to 3 start the built GalmeRex.exe under Mono
-' with a registry folder of their own; jobs 4 and 5 call LoaderForm in this process, whose registry
-' is the folder that tests.runsettings names.
+' The start tests run the built GalmeRex.exe under Mono with a registry folder of their own; the
+' others call LoaderForm in this process, whose registry is the folder that tests.runsettings names.
 Public Class LoaderFormTests
     Implements IDisposable
 
